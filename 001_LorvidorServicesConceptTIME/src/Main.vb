@@ -45,6 +45,25 @@ Public Class Main
 
 #Region "Control"
   ''' <summary>
+  ''' Service start: loads the settings (the file beside the exe unless another is given), then
+  ''' starts the timers.
+  ''' </summary>
+  Public Shared Sub Start(Optional settingsFile As String = "Settings.json")
+    Dim _directory As String = AppDomain.CurrentDomain.BaseDirectory
+    Settings = BsonSerializer.Deserialize(Of Settings.ServiceSetting(Of Settings.Services.ConceptTime))(File.ReadAllText(Path.Combine(_directory, settingsFile)))
+    Log = New Log.Pool(Path.Combine(_directory, Settings.LogFile))
+    SqlHandler = New Database.SqlClient.Handler(Log)
+    ConceptHelper = New Database.Concept.Helper(Settings.Connection.BuildConnectionString(), SqlHandler)
+    DataMap = BsonSerializer.Deserialize(Of DatabaseMap)(File.ReadAllText(Path.Combine(_directory, Settings.Service.DatabaseMap)))
+
+    ' The first ticks come one interval after the start.
+    Dim _period As Integer = Settings.Service.SyncInterval * 1000
+    _syncToConceptTimer = New Timer(AddressOf Sync, Nothing, _period, _period)
+    _syncExpiredTimer = New Timer(AddressOf SyncOutExpired, Nothing, _period, _period)
+    Log.Information(New Log.Message(Reflection.Assembly.GetExecutingAssembly().GetName().Name + " STARTED"))
+  End Sub
+
+  ''' <summary>
   ''' Service stop
   ''' </summary>
   Public Shared Sub [Stop]()
@@ -194,7 +213,7 @@ Public Class Main
                         _stringBuilder.AppendLine("WHERE NIC.RECORD_ID = @id")
                     End Select
 
-                    Using _command As New SqlCommand(ConceptHelper.ReplaceFirm(_stringBuilder.ToString(), _firm, "A01"), _connection)
+                    Using _command As New SqlCommand(ConceptHelper.ReplaceFirm(_stringBuilder.ToString(), "A01", _firm), _connection)
                       _command.Parameters.AddWithValue("@id", _conceptId)
 
                       Dim _scalar As Object = SqlHandler.ExecuteScalar(_command)
