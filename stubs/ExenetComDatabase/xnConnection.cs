@@ -1,0 +1,7 @@
+// Stand-in for the interop of the ExenetComDatabase COM library: the connection type that ConceptComTimeSurvey names.
+namespace ExenetComDatabase
+{
+    public interface xnConnection
+    {
+    }
+}
