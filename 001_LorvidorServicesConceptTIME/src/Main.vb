@@ -186,6 +186,8 @@ Public Class Main
 
                   _conceptId = SqlHandler.ExecuteScalar(_command)
                 End Using
+                ' A failed insert (logged by the handler) leaves the survey for the next run.
+                If _conceptId = 0 Then Continue For
 
                 '! Mongo updating
                 Dim _filterMongoById As FilterDefinition(Of BsonDocument) = _filterBuilder.Eq("_id", _survey._id)
@@ -200,7 +202,8 @@ Public Class Main
                     Dim _idFAS As Integer = 0
                     _stringBuilder = New Text.StringBuilder()
 
-                    ' Only types 2, 4, 9 and 11 have a phase lookup.
+                    ' Only types 2, 4, 9 and 11 have a phase lookup; other types' details have no phase
+                    ' and are not written.
                     Select Case _survey.type
                       Case 2
                         _stringBuilder.AppendLine("SELECT IDFAS FROM A01_RAG_LAR WHERE RECORD_ID = @id")
@@ -211,6 +214,8 @@ Public Class Main
                         ' CMRIF, not only its own.
                         _stringBuilder.AppendLine("ON NIC.NIRIF = IDF.CMRIF AND (NIC.NIRID = COALESCE(IDF.IDEXT, IDF.IDCPT) OR NIC.NIRID = -1)")
                         _stringBuilder.AppendLine("WHERE NIC.RECORD_ID = @id")
+                      Case Else
+                        Continue For
                     End Select
 
                     Using _command As New SqlCommand(ConceptHelper.ReplaceFirm(_stringBuilder.ToString(), "A01", _firm), _connection)

@@ -28,7 +28,8 @@ Public Class JobTests
     Mongo.GetCollection(Of BsonDocument)("surveys").InsertMany({
       BsonDocument.Parse("{_id: 's1', firm: 'A01', type: 2, code: 'PROD', date: ISODate('2026-12-01T08:00:00Z'), client: 'tablet', note: 'x', rules: [{code: 'FDP', value: 'B12'}, {code: 'LAV', value: 'L1'}, {code: 'QTB', value: 10}, {code: 'QTB', value: 99}], details: [{producedQty: 4, wrongQty: 1, phase: 'F1'}]}"),
       BsonDocument.Parse("{_id: 's2', firm: 'A01', type: 0, code: 'IN', date: ISODate('2026-12-01T07:00:00Z'), rules: []}"),
-      BsonDocument.Parse("{_id: 's3', firm: 'B02', type: 0, code: 'IN', date: ISODate('2026-12-01T07:00:00Z'), rules: []}")})
+      BsonDocument.Parse("{_id: 's3', firm: 'B02', type: 0, code: 'IN', date: ISODate('2026-12-01T07:00:00Z'), rules: []}"),
+      BsonDocument.Parse("{_id: 's4', firm: 'A01', type: 0, code: 'IN', rules: []}")})
 
     Main.SyncInSurveys()
     Main.SyncInSurveys()
@@ -42,6 +43,7 @@ Public Class JobTests
     Assert.Equal(2, _surveys(0)("concept_id").AsInt32)
     Assert.Equal(1, _surveys(1)("concept_id").AsInt32)
     Assert.False(_surveys(2).Contains("concept_id"))
+    Assert.False(_surveys(3).Contains("concept_id"))
   End Sub
 
   <Fact>
@@ -127,6 +129,7 @@ Public Class JobTests
 
     Assert.Equal(1, Documents("surveys").Single()("concept_id").AsInt32)
     Assert.Equal(0, Sql("SELECT IDRIL FROM TMP_SRV_RID").Rows.Count)
+    Assert.DoesNotContain("ERROR", LogText())
   End Sub
 
   Private Shared Function Without_id(document As BsonDocument) As String
