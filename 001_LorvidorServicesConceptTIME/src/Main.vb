@@ -411,6 +411,7 @@ Public Class Main
                      AppendLine("    RECORD_ID _ID, CTTIP _TIP, CTRID _RID").
                      AppendLine("  FROM TMP_CPT_TIM").
                      AppendLine(String.Concat("  WHERE", If(firm.Length > 0, " CDAZI = @CDAZI AND", ""), " CTTAB = @CTTAB")).
+                     AppendLine("  ORDER BY RECORD_ID").
                      AppendLine(") CPT").
                      AppendLine("LEFT OUTER JOIN (")
         If _table.Query IsNot Nothing Then
@@ -438,7 +439,8 @@ Public Class Main
               Dim _filterByDatabaseId As FilterDefinition(Of BsonDocument)
               ' Documents are matched by their Mongo _id when the source carries one in IdField.
               ' Otherwise they are matched by concept_id, plus firm for firm tables.
-              If _table.IdField IsNot Nothing AndAlso Not IsDBNull(_reader(_table.IdField)) Then
+              Dim _filterById As Boolean = _table.IdField IsNot Nothing AndAlso Not IsDBNull(_reader(_table.IdField))
+              If _filterById Then
                 _filterByDatabaseId = _filterBuilder.Eq("_id", _reader(_table.IdField).ToString())
               Else
                 _filterByDatabaseId = _filterBuilder.Eq("concept_id", CInt(_reader("_RID")))
@@ -494,6 +496,7 @@ Public Class Main
                 If _hasValues Then
                   Dim _updateParameter As New UpdateParameters(_reader("_RID").ToString()) With {
                       .Filter = _filterByDatabaseId,
+                      .FilterById = _filterById,
                       .Set = _updateSetValues,
                       .[Unset] = _updateUnsetValues
                     }
@@ -502,7 +505,8 @@ Public Class Main
               End If
 
               ' Rows come ordered by _ID, so this ends as the highest queue id read, which bounds
-              ' the cleanup at the end.
+              ' the cleanup at the end. The batch holds the oldest changes, so no unread change lies
+              ' below it.
               _lastId = _reader("_ID")
               _recordsCount += 1
             End While
@@ -519,6 +523,7 @@ Public Class Main
                        AppendLine("    RECORD_ID _ID, CTRID _RID").
                        AppendLine("  FROM TMP_CPT_TIM").
                        AppendLine(String.Concat("  WHERE CTTIP <> @CTTIP AND", If(firm.Length > 0, " CDAZI = @CDAZI AND", ""), " CTTAB = @CTTAB")).
+                       AppendLine("  ORDER BY RECORD_ID").
                        AppendLine(") CPT").
                        AppendLine("LEFT OUTER JOIN (")
           Dim _sourceChildrenQuery As String = String.Join(Environment.NewLine, _table.Children.Query)
@@ -545,7 +550,8 @@ Public Class Main
                 Next
 
                 '! Assignment of children to his parent
-                Dim _updateParemeter As UpdateParameters = _updateParameters.Find(Function(x) x.Id = If(_table.IdField IsNot Nothing AndAlso Not IsDBNull(_reader(_table.IdField)), _reader(_table.IdField).ToString(), _reader("_RID").ToString()))
+                ' A child row is joined on its parent's queue _RID, which is the parent update's Id.
+                Dim _updateParemeter As UpdateParameters = _updateParameters.Find(Function(x) x.Id = _reader("_RID").ToString())
                 If _updateParemeter IsNot Nothing Then
                   If _updateSetValues.Count > 0 Then
                     ' All child rows of a parent collect into one list, and $set replaces the
@@ -591,7 +597,7 @@ Public Class Main
           Try
             Dim _resultDeteled As DeleteResult = _database.GetCollection(Of BsonDocument)(_linkedDocumentsUpdating.Key).DeleteMany(_linkedDocumentsUpdating.Value)
             If _resultDeteled.IsAcknowledged Then
-              _deletedLinked = _resultDeteled.DeletedCount
+              _deletedLinked += _resultDeteled.DeletedCount
 
               ' Removing linked documents queues the denormalizer named after that collection for
               ' this firm.
@@ -642,8 +648,9 @@ Public Class Main
             If _parameter.Unset.Count > 0 Then
               _update.Merge(New BsonDocument("$unset", New BsonDocument(_parameter.Unset)))
             End If
-            ' _id is written only when the upsert inserts; existing documents keep theirs.
-            _update.Merge(New BsonDocument("$setOnInsert", New BsonDocument(New BsonElement("_id", MongoDB.Bson.ObjectId.GenerateNewId().ToString()))))
+            ' _id is written only when the upsert inserts; existing documents keep theirs. A filter on
+            ' _id gives the new document that _id, which may not be changed.
+            If Not _parameter.FilterById Then _update.Merge(New BsonDocument("$setOnInsert", New BsonDocument(New BsonElement("_id", MongoDB.Bson.ObjectId.GenerateNewId().ToString()))))
 
             ' Inserts and updates are both upserts. When no document matches, MongoDB builds the
             ' new document from the equality filter, so concept_id and firm (or _id) are written
@@ -923,6 +930,10 @@ Public Class Main
     Public Property [Set] As Dictionary(Of String, Object)
     Public Property [Unset] As Dictionary(Of String, String)
     Public Property Filter As FilterDefinition(Of BsonDocument)
+    ''' <summary>
+    ''' True when Filter matches on _id from IdField.
+    ''' </summary>
+    Public Property FilterById As Boolean
 
     Public Sub New(id As String)
       Me.Id = id

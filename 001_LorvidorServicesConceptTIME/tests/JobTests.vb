@@ -76,6 +76,20 @@ Public Class JobTests
   End Sub
 
   <Fact>
+  Public Sub S3_TableWithIdFieldUpsertsByIdWithItsChildren()
+    StartService(databaseMap:="{Tables: {TMP_SRV_RIL: {Collection: 'surveys', Fields: {SRCAU: 'code'}, IdField: 'IDCTM', Query: ['SELECT RECORD_ID, SRCAU, IDCTM FROM TMP_SRV_RIL'], " &
+                              "Children: {Field: 'details', Fields: {IDFAS: 'phase', SRQTB: 'producedQty'}, Query: ['SELECT IDRIL RECORD_ID, IDFAS, SRQTB FROM TMP_SRV_RID']}}}}")
+    Sql("INSERT INTO TMP_SRV_RIL (SRAZI, SRCAU, IDCTM) VALUES ('A01', 'PROD', 's1')")
+    Sql("INSERT INTO TMP_SRV_RID (IDRIL, IDFAS, SRQTB) VALUES (1, 7, 4)")
+    Sql("INSERT INTO TMP_CPT_TIM (CDAZI, CTTAB, CTRID, CTTIP) VALUES ('A01', 'TMP_SRV_RIL', 1, 0)")
+
+    Main.SyncOut()
+
+    Assert.Equal("{ ""_id"" : ""s1"", ""code"" : ""PROD"", ""details"" : [{ ""phase"" : 7, ""producedQty"" : 4.0 }] }", Documents("surveys").Single().ToJson())
+    Assert.Equal(0, Sql("SELECT RECORD_ID FROM TMP_CPT_TIM").Rows.Count)
+  End Sub
+
+  <Fact>
   Public Sub S4_SurveysDenormalizerWaitsWhileSurveysArePending()
     StartService()
     Sql("INSERT INTO TMP_SRV_RIL (SRAZI, SRTIP, SRMOD) VALUES ('A01', 2, 1)")

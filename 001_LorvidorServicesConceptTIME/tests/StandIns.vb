@@ -49,15 +49,20 @@ Public MustInherit Class StandIns
 
   ''' <summary>
   ''' The shipped settings, pointed at the stand-ins; the timers' first tick comes after
-  ''' syncInterval seconds, so the default keeps them out of the tests' own calls.
+  ''' syncInterval seconds, so the default keeps them out of the tests' own calls. A test's own
+  ''' databaseMap (JSON) takes the place of the shipped DatabaseMap.json.
   ''' </summary>
-  Protected Sub StartService(Optional syncInterval As Integer = 3600, Optional syncExpiredTime As Double = 0)
+  Protected Sub StartService(Optional syncInterval As Integer = 3600, Optional syncExpiredTime As Double = 0, Optional databaseMap As String = Nothing)
     Dim _settings As BsonDocument = BsonDocument.Parse(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Settings.json")))
     _settings("Connection")("Port") = _sqlPort
     _settings("LogFile") = LogFile
     _settings("Service")("Connection")("Port") = _mongoPort
     _settings("Service")("SyncInterval") = syncInterval
     _settings("Service")("SyncExpiredTime") = syncExpiredTime
+    If databaseMap IsNot Nothing Then
+      File.WriteAllText(Path.Combine(Folder, "DatabaseMap.json"), databaseMap)
+      _settings("Service")("DatabaseMap") = Path.Combine(Folder, "DatabaseMap.json")
+    End If
     File.WriteAllText(Path.Combine(Folder, "Settings.json"), _settings.ToJson())
     Main.Start(Path.Combine(Folder, "Settings.json"))
   End Sub
