@@ -834,15 +834,15 @@ Public Class Main
                             Append("name", _group.Name).
                             Append("firm", _group.Firm), ex)
 
-                  ' Return leaves the whole method: the remaining groups are not processed this
-                  ' run and the summary log is not written.
-                  Return
+                  ' The group stays flagged for the next run; the remaining groups go on.
+                  _querable = False
+                  Exit For
                 End Try
               End If
             Next
 
             '! Shut down denormalize config
-            ConceptHelper.SaveConfig(String.Concat(CONFIG_DENORMALIZER, _group.Name), _group.Firm, "0", "Concept/TIME Service")
+            ConceptHelper.SaveConfig(String.Concat(CONFIG_DENORMALIZER, _group.Name), _group.Firm, If(_querable, "0", "1"), "Concept/TIME Service")
           End If
         Next
       Next
