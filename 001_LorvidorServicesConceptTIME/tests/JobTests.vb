@@ -5,7 +5,7 @@ Public Class JobTests
   Inherits StandIns
 
   <Fact>
-  Public Sub S1_StartedServiceSyncsOnItsTimerUntilStopped()
+  Public Sub StartedServiceSyncsOnItsTimerUntilStopped()
     StartService(syncInterval:=1)
     Dim _deadline As Date = Date.Now.AddSeconds(20)
     While Not LogText().Contains("Data to Concept/TIME synced") AndAlso Date.Now < _deadline
@@ -22,7 +22,7 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub S2_SurveysAreImportedOnceWithRulesAndDetails()
+  Public Sub SurveysAreImportedOnceWithRulesAndDetails()
     StartService()
     Sql("INSERT INTO A01_RAG_LAR (RECORD_ID, IDFAS) VALUES (2, 7)")
     Mongo.GetCollection(Of BsonDocument)("surveys").InsertMany({
@@ -47,7 +47,7 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub S3_QueuedChangesReachTheirCollections()
+  Public Sub QueuedChangesReachTheirCollections()
     StartService()
     Sql("INSERT INTO A01_LAV (RECORD_ID, CDLAV, DSLAV, TMLAV) VALUES (1, 'L1', 'Cutting', 1.5), (2, 'L2', 'Welding', 2)")
     Sql("INSERT INTO A01_LAV_FAS (IDLAV, CDFAS, DSFAS) VALUES (1, 'F1', 'Prepare'), (1, 'F2', 'Cut')")
@@ -76,7 +76,7 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub S3_TableWithIdFieldUpsertsByIdWithItsChildren()
+  Public Sub TableWithIdFieldUpsertsByIdWithItsChildren()
     StartService(databaseMap:="{Tables: {TMP_SRV_RIL: {Collection: 'surveys', Fields: {SRCAU: 'code'}, IdField: 'IDCTM', Query: ['SELECT RECORD_ID, SRCAU, IDCTM FROM TMP_SRV_RIL'], " &
                               "Children: {Field: 'details', Fields: {IDFAS: 'phase', SRQTB: 'producedQty'}, Query: ['SELECT IDRIL RECORD_ID, IDFAS, SRQTB FROM TMP_SRV_RID']}}}}")
     Sql("INSERT INTO TMP_SRV_RIL (SRAZI, SRCAU, IDCTM) VALUES ('A01', 'PROD', 's1')")
@@ -90,7 +90,7 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub S4_SurveysDenormalizerWaitsWhileSurveysArePending()
+  Public Sub SurveysDenormalizerWaitsWhileSurveysArePending()
     StartService()
     Sql("INSERT INTO TMP_SRV_RIL (SRAZI, SRTIP, SRMOD) VALUES ('A01', 2, 1)")
     Mongo.GetCollection(Of BsonDocument)("surveys").InsertOne(New BsonDocument From {{"_id", "s1"}, {"firm", "A01"}, {"concept_id", 1}})
@@ -109,7 +109,7 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub S5_ExpiredRecordsRunOnlyInsideTheirWindow()
+  Public Sub ExpiredRecordsRunOnlyInsideTheirWindow()
     Dim _runs As Func(Of Integer) = Function() Sql("SELECT CFVAL FROM SYS_CFG WHERE KEYCF = 'XSB_CPT_TIM_SYN' AND CFVAL = '1'").Rows.Count
     StartService(syncExpiredTime:=Date.Now.TimeOfDay.TotalHours + 1)
     Main.SyncOutExpired(Nothing)

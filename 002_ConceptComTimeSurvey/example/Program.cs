@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 using ComHost;
 using ConceptComTimeSurvey;
 
-// The host's part of C1: reach the ChangeRilRight provider through the event interface, as a caller does.
+// The host's part: reach the ChangeRilRight provider through the event interface, as a caller does.
 class Program
 {
     static void Main()

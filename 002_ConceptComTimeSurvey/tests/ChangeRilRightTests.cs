@@ -24,7 +24,7 @@ public class ChangeRilRightTests
     void B() => b++;
 
     [Fact]
-    public void C1_ChangeRilRightRunsEveryHandler()
+    public void ChangeRilRightRunsEveryHandler()
     {
         point.Raise("ChangeRilRight");
         Assert.Equal((1, 1), (a, b));

@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 using ComHost;
 using WelraVan;
 
-// The host's part of C2 and C3: reach each provider through its event interface, as a caller does.
+// The host's part: reach each provider through its event interface, as a caller does.
 class Program
 {
     static T Provider<T>(out ConnectionPoint point)

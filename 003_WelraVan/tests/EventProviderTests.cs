@@ -21,7 +21,7 @@ public class EventProviderTests
     void Tick2() => log.Add("2");
 
     [Fact]
-    public void C2_OnTimerRunsEveryHandler()
+    public void OnTimerRunsEveryHandler()
     {
         var timer = Provider<__xnTimer_Event>(out var point);
         timer.add_OnTimer(Tick1);
@@ -31,7 +31,7 @@ public class EventProviderTests
     }
 
     [Fact]
-    public void C3_DialogEventsReachTheirHandlersAndByRefArgsGoBack()
+    public void DialogEventsReachTheirHandlersAndByRefArgsGoBack()
     {
         var dialogs = Provider<__xnDialogs_Event>(out var point);
         dialogs.add_WMCommand((int h, ref int w, ref int l) => { log.Add("WMCommand" + h); w = 10; l++; });
