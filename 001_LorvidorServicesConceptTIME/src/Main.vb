@@ -80,7 +80,7 @@ Public Class Main
   ''' <summary>
   ''' Service sync
   ''' </summary>
-  Public Shared Sub Sync(state As [Object])
+  Public Shared Sub Sync(state As Object)
     ' A zero timeout makes an overlapping timer tick skip the run instead of waiting. Import and
     ' export share this lock, so they never run alongside each other.
     If Monitor.TryEnter(_syncToConceptLock, 0) Then
@@ -90,7 +90,7 @@ Public Class Main
       Catch ex As Exception
         Log.Error(New Log.Message("Error syncing"), ex)
       Finally
-        Monitor.[Exit](_syncToConceptLock)
+        Monitor.Exit(_syncToConceptLock)
       End Try
     Else
       '! Another thread is executing the synchronization
@@ -403,8 +403,7 @@ Public Class Main
       Using _connection = New SqlConnection(Settings.Connection.BuildConnectionString())
         _connection.Open()
 
-        Dim _queryString As New Text.StringBuilder()
-        _queryString = New Text.StringBuilder("SELECT _ID, _TIP, _RID, ")
+        Dim _queryString As New Text.StringBuilder("SELECT _ID, _TIP, _RID, ")
         _queryString.AppendLine(String.Concat(String.Join(", ", _table.Fields.Keys), If(_table.IdField IsNot Nothing, String.Concat(", ", _table.IdField), ""))).
                      AppendLine("FROM (").
                      AppendLine(String.Concat("  SELECT TOP ", Settings.Service.RecordsForTable)).
@@ -461,11 +460,11 @@ Public Class Main
                     Dim _filterLinkedDocuments As FilterDefinition(Of BsonDocument) = Nothing
                     If firm.Length > 0 Then _filterLinkedDocuments = _filterBuilder.Eq("firm", firm)
 
-                    For Each _keyPairValue As KeyValuePair(Of String, String) In _foreignKey.Fields
+                    For Each _keyValuePair As KeyValuePair(Of String, String) In _foreignKey.Fields
                       If _filterLinkedDocuments Is Nothing Then
-                        _filterLinkedDocuments = _filterBuilder.Eq(_keyPairValue.Value, _reader(_keyPairValue.Key))
+                        _filterLinkedDocuments = _filterBuilder.Eq(_keyValuePair.Value, _reader(_keyValuePair.Key))
                       Else
-                        _filterLinkedDocuments = _filterLinkedDocuments And _filterBuilder.Eq(_keyPairValue.Value, _reader(_keyPairValue.Key))
+                        _filterLinkedDocuments = _filterLinkedDocuments And _filterBuilder.Eq(_keyValuePair.Value, _reader(_keyValuePair.Key))
                       End If
                     Next
                     _updateLinkedDocuments(_foreignKey.Collection) = If(_updateLinkedDocuments(_foreignKey.Collection) Is Nothing, _filterLinkedDocuments, _updateLinkedDocuments(_foreignKey.Collection) Or _filterLinkedDocuments)
@@ -551,19 +550,19 @@ Public Class Main
 
                 '! Assignment of children to his parent
                 ' A child row is joined on its parent's queue _RID, which is the parent update's Id.
-                Dim _updateParemeter As UpdateParameters = _updateParameters.Find(Function(x) x.Id = _reader("_RID").ToString())
-                If _updateParemeter IsNot Nothing Then
+                Dim _updateParameter As UpdateParameters = _updateParameters.Find(Function(x) x.Id = _reader("_RID").ToString())
+                If _updateParameter IsNot Nothing Then
                   If _updateSetValues.Count > 0 Then
                     ' All child rows of a parent collect into one list, and $set replaces the
                     ' stored array with it.
-                    If Not _updateParemeter.Set.ContainsKey(_table.Children.Field) Then _updateParemeter.Set(_table.Children.Field) = New List(Of Dictionary(Of String, Object))
-                    DirectCast(_updateParemeter.Set(_table.Children.Field), List(Of Dictionary(Of String, Object))).Add(_updateSetValues)
+                    If Not _updateParameter.Set.ContainsKey(_table.Children.Field) Then _updateParameter.Set(_table.Children.Field) = New List(Of Dictionary(Of String, Object))
+                    DirectCast(_updateParameter.Set(_table.Children.Field), List(Of Dictionary(Of String, Object))).Add(_updateSetValues)
                     ' MongoDB rejects an update that has the same path in both $set and $unset, so
                     ' a pending unset of the children field is dropped once a child has values.
-                    If _updateParemeter.Unset.ContainsKey(_table.Children.Field) Then _updateParemeter.Unset.Remove(_table.Children.Field)
+                    If _updateParameter.Unset.ContainsKey(_table.Children.Field) Then _updateParameter.Unset.Remove(_table.Children.Field)
                   Else
                     ' A child row without values unsets the array only when no child was set yet.
-                    If Not _updateParemeter.Set.ContainsKey(_table.Children.Field) Then _updateParemeter.Unset.Add(_table.Children.Field, String.Empty)
+                    If Not _updateParameter.Set.ContainsKey(_table.Children.Field) Then _updateParameter.Unset.Add(_table.Children.Field, String.Empty)
                   End If
                 End If
               End While
@@ -595,9 +594,9 @@ Public Class Main
       For Each _linkedDocumentsUpdating As KeyValuePair(Of String, FilterDefinition(Of BsonDocument)) In _updateLinkedDocuments
         If _linkedDocumentsUpdating.Value IsNot Nothing Then
           Try
-            Dim _resultDeteled As DeleteResult = _database.GetCollection(Of BsonDocument)(_linkedDocumentsUpdating.Key).DeleteMany(_linkedDocumentsUpdating.Value)
-            If _resultDeteled.IsAcknowledged Then
-              _deletedLinked += _resultDeteled.DeletedCount
+            Dim _resultDeleted As DeleteResult = _database.GetCollection(Of BsonDocument)(_linkedDocumentsUpdating.Key).DeleteMany(_linkedDocumentsUpdating.Value)
+            If _resultDeleted.IsAcknowledged Then
+              _deletedLinked += _resultDeleted.DeletedCount
 
               ' Removing linked documents queues the denormalizer named after that collection for
               ' this firm.
@@ -622,9 +621,9 @@ Public Class Main
       Dim _deleted As Long = 0
       If _deleteFilter IsNot Nothing Then
         Try
-          Dim _resultDeteled As DeleteResult = _mongoCollection.DeleteMany(_deleteFilter)
-          If _resultDeteled.IsAcknowledged Then
-            _deleted = _resultDeteled.DeletedCount
+          Dim _resultDeleted As DeleteResult = _mongoCollection.DeleteMany(_deleteFilter)
+          If _resultDeleted.IsAcknowledged Then
+            _deleted = _resultDeleted.DeletedCount
           End If
         Catch ex As Exception
           Log.Error(New Log.Message("Error deleting documents").
@@ -731,7 +730,7 @@ Public Class Main
         '! ... for the selected denormalizers
         For Each _group As DenormalizerGroup In denormalizers.FindAll(Function(x) x.Name = _schema.Key)
           '! Query collections
-          Dim _querable As Boolean = True
+          Dim _queryable As Boolean = True
           If _group.Name = "surveys" Then
             '! Special case for surveys
             Using _connection = New SqlConnection(Settings.Connection.BuildConnectionString())
@@ -741,7 +740,7 @@ Public Class Main
               ' 1, SRTIP > 0) defers this group, while presenceSurveys look at SRTIP = 0.
               Dim _queryString = "SELECT COUNT(*) [count] FROM TMP_SRV_RIL WHERE SRMOD = 1 AND SRTIP > 0"
               Using _command As New SqlCommand(_queryString, _connection)
-                _querable = CInt(SqlHandler.ExecuteScalar(_command)) = 0
+                _queryable = CInt(SqlHandler.ExecuteScalar(_command)) = 0
               End Using
             End Using
           ElseIf _group.Name = "presenceSurveys" Then
@@ -750,24 +749,24 @@ Public Class Main
 
               Dim _queryString = "SELECT COUNT(*) [count] FROM TMP_SRV_RIL WHERE SRMOD = 1 AND SRTIP = 0"
               Using _command As New SqlCommand(_queryString, _connection)
-                _querable = CInt(SqlHandler.ExecuteScalar(_command)) = 0
+                _queryable = CInt(SqlHandler.ExecuteScalar(_command)) = 0
               End Using
             End Using
           End If
 
-          If Not _querable Then
-            '! Not querable now
+          If Not _queryable Then
+            '! Not queryable now
             ConceptHelper.SaveConfig(String.Concat(CONFIG_DENORMALIZER, _group.Name), _group.Firm, "1", "Concept/TIME Service")
 
             Log.Warning(New Log.Message("Sync denormalizers for group can't be executed").Append("group", _group.Name))
           Else
-            '! Querable, it can be executed now
+            '! Queryable, it can be executed now
             '! Denormalizer definitions iteration
             For Each _denormalizer As KeyValuePair(Of String, DatabaseMap.Denormalizer) In _schema.Value
               If Not _recordsCount.ContainsKey(_denormalizer.Key) Then _recordsCount.Add(_denormalizer.Key, 0)
 
               '! Filling target
-              Dim _targeCollection As IMongoCollection(Of BsonDocument) = _database.GetCollection(Of BsonDocument)(_denormalizer.Value.Collection)
+              Dim _targetCollection As IMongoCollection(Of BsonDocument) = _database.GetCollection(Of BsonDocument)(_denormalizer.Value.Collection)
 
               '! Documents updating
               Dim _updateParameters As New List(Of UpdateParameters)
@@ -824,7 +823,7 @@ Public Class Main
                     End If
 
                     ' No upsert here: only documents that already exist are refreshed.
-                    Dim _resultUpdate As UpdateResult = _targeCollection.UpdateOne(_parameter.Filter, _update)
+                    Dim _resultUpdate As UpdateResult = _targetCollection.UpdateOne(_parameter.Filter, _update)
                     If _resultUpdate.IsAcknowledged Then
                       If _resultUpdate.IsModifiedCountAvailable Then _recordsCount(_denormalizer.Key) += _resultUpdate.ModifiedCount
                     End If
@@ -835,14 +834,14 @@ Public Class Main
                             Append("firm", _group.Firm), ex)
 
                   ' The group stays flagged for the next run; the remaining groups go on.
-                  _querable = False
+                  _queryable = False
                   Exit For
                 End Try
               End If
             Next
 
             '! Shut down denormalize config
-            ConceptHelper.SaveConfig(String.Concat(CONFIG_DENORMALIZER, _group.Name), _group.Firm, If(_querable, "0", "1"), "Concept/TIME Service")
+            ConceptHelper.SaveConfig(String.Concat(CONFIG_DENORMALIZER, _group.Name), _group.Firm, If(_queryable, "0", "1"), "Concept/TIME Service")
           End If
         Next
       Next
@@ -866,7 +865,7 @@ Public Class Main
   ''' <summary>
   ''' Sync expired records out to Concept/TIME
   ''' </summary>
-  Public Shared Sub SyncOutExpired(state As [Object])
+  Public Shared Sub SyncOutExpired(state As Object)
     If Monitor.TryEnter(_syncExpiredLock, 0) Then
       Try
         Dim _start As Date = Date.Now
@@ -909,7 +908,7 @@ Public Class Main
       Catch ex As Exception
         Log.Error(New Log.Message("Error syncing expired records to Concept/TIME"), ex)
       Finally
-        Monitor.[Exit](_syncExpiredLock)
+        Monitor.Exit(_syncExpiredLock)
       End Try
     Else
       '! Another thread is executing the synchronization
