@@ -319,7 +319,7 @@ namespace ConceptComTimeSurvey {
         /// bound to this sink, if any.
         /// </summary>
         public void ChangeRilRight() {
-            if ((m_ChangeRilRightDelegate != null)) {
+            if (m_ChangeRilRightDelegate != null) {
                 m_ChangeRilRightDelegate();
             }
         }
@@ -337,28 +337,10 @@ namespace ConceptComTimeSurvey {
         private System.Collections.ArrayList m_aEventSinkHelpers;
         private System.Runtime.InteropServices.ComTypes.IConnectionPoint m_ConnectionPoint;
         private void Init() {
-            System.Runtime.InteropServices.ComTypes.IConnectionPoint tempConnectionPoint = null;
-            System.Guid tempGuid = new System.Guid(new byte[] {
-                        0xec,
-                        0xcb,
-                        0xb2,
-                        0xb4,
-                        0x4a,
-                        0x77,
-                        0xec,
-                        0x47,
-                        0x90,
-                        0xec,
-                        0x7,
-                        0x9,
-                        0x2b,
-                        0xd3,
-                        0xed,
-                        0x53});
+            System.Guid iid = typeof(__cptTimeSurveyQty).GUID;
             // FindConnectionPoint asks the container for the connection point of the event
-            // interface identified by tempGuid.
-            m_ConnectionPointContainer.FindConnectionPoint(ref tempGuid, out tempConnectionPoint);
-            m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(tempConnectionPoint));
+            // interface identified by iid.
+            m_ConnectionPointContainer.FindConnectionPoint(ref iid, out m_ConnectionPoint);
             // Each Init starts an empty sink list, matching a fresh connection point.
             m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
@@ -369,11 +351,11 @@ namespace ConceptComTimeSurvey {
             lock (this) {
                 // The connection point is looked up on the first subscription, not in the
                 // constructor. It is looked up again after the last subscriber leaves.
-                if ((this.m_ConnectionPoint == null)) {
+                if (this.m_ConnectionPoint == null) {
                     Init();
                 }
                 __cptTimeSurveyQty_SinkHelper sinkHelper = new __cptTimeSurveyQty_SinkHelper();
-                int cookie = 0;
+                int cookie;
                 // The sink is advised before its delegate is set. A ChangeRilRight call arriving
                 // in between reaches a null delegate, and the sink ignores it.
                 m_ConnectionPoint.Advise(sinkHelper, out cookie);
@@ -389,13 +371,11 @@ namespace ConceptComTimeSurvey {
         /// </summary>
         public void remove_ChangeRilRight(__cptTimeSurveyQty_ChangeRilRightEventHandler handler) {
             lock (this) {
-                if ((this.m_aEventSinkHelpers != null)) {
+                if (this.m_aEventSinkHelpers != null) {
                     int count = m_aEventSinkHelpers.Count;
-                    for (int index = 0; (index < count); index++) {
+                    for (int index = 0; index < count; index++) {
                         __cptTimeSurveyQty_SinkHelper sinkHelper = ((__cptTimeSurveyQty_SinkHelper)(m_aEventSinkHelpers[index]));
-                        if ((((sinkHelper.m_ChangeRilRightDelegate != null) 
-                                    && sinkHelper.m_ChangeRilRightDelegate.Equals(handler)) 
-                                    == true)) {
+                        if (sinkHelper.m_ChangeRilRightDelegate != null && sinkHelper.m_ChangeRilRightDelegate.Equals(handler)) {
                             m_aEventSinkHelpers.RemoveAt(index);
                             // Unadvise needs the cookie that Advise returned for this sink.
                             m_ConnectionPoint.Unadvise(sinkHelper.m_dwCookie);
@@ -403,7 +383,7 @@ namespace ConceptComTimeSurvey {
                             // empty. The connection point is released and both fields set to null,
                             // so the next add_ChangeRilRight sees a null m_ConnectionPoint and
                             // runs Init again.
-                            if ((count == 1)) {
+                            if (count == 1) {
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                 m_ConnectionPoint = null;
                                 m_aEventSinkHelpers = null;
@@ -421,11 +401,11 @@ namespace ConceptComTimeSurvey {
         }
 
         /// <summary>
-        /// The sink object must implement IConnectionPointContainer, or this cast throws
+        /// The object must implement IConnectionPointContainer, or this cast throws
         /// InvalidCastException.
         /// </summary>
-        public __cptTimeSurveyQty_EventProvider(object pUnkSink) {
-            m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)(pUnkSink));
+        public __cptTimeSurveyQty_EventProvider(object connectionPointContainer) {
+            m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)(connectionPointContainer));
         }
     }
 }

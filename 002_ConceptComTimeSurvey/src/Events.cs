@@ -22,7 +22,7 @@ namespace ConceptComTimeSurvey {
         public void Finalize() {
             lock (this) {
                 try {
-                    if ((m_ConnectionPoint != null)) {
+                    if (m_ConnectionPoint != null) {
                         foreach (__cptTimeSurveyQty_SinkHelper sinkHelper in m_aEventSinkHelpers) {
                             m_ConnectionPoint.Unadvise(sinkHelper.m_dwCookie);
                         }
