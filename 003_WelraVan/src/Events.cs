@@ -32,7 +32,7 @@ namespace WelraVan
 			lock(this){
 				try
 				{
-					if(m_ConnectionPoint != (null))
+					if(m_ConnectionPoint != null)
 					{
 						foreach(__xnTimer_SinkHelper __xnTimer_Sink in m_aEventSinkHelpers)
 						{
@@ -53,7 +53,7 @@ namespace WelraVan
 			lock(this){
 				try
 				{
-					if(m_ConnectionPoint != (null))
+					if(m_ConnectionPoint != null)
 					{
 						foreach(__xnDialogs_SinkHelper __xnDialogs_Sink in m_aEventSinkHelpers)
 						{

@@ -91,34 +91,30 @@ namespace WelraVan
 		/// </summary>
 		public void WMCommand(int hDlg,ref int wParam,ref int lParam)
 		{
-			if(m_WMCommandDelegate != (null))
+			if(m_WMCommandDelegate != null)
 			{
 				m_WMCommandDelegate(hDlg,ref wParam,ref lParam);
-				return ;
 			}
 		}
 		public void InitDialog(int hDlg)
 		{
-			if(m_InitDialogDelegate != (null))
+			if(m_InitDialogDelegate != null)
 			{
 				m_InitDialogDelegate(hDlg);
-				return ;
 			}
 		}
 		public void FileChange(int hDlg)
 		{
-			if(m_FileChangeDelegate != (null))
+			if(m_FileChangeDelegate != null)
 			{
 				m_FileChangeDelegate(hDlg);
-				return ;
 			}
 		}
 		public void FolderChange(int hDlg)
 		{
-			if(m_FolderChangeDelegate != (null))
+			if(m_FolderChangeDelegate != null)
 			{
 				m_FolderChangeDelegate(hDlg);
-				return ;
 			}
 		}
 		/// <summary>
@@ -126,26 +122,23 @@ namespace WelraVan
 		/// </summary>
 		public void DialogOK(ref bool bCancel)
 		{
-			if(m_DialogOKDelegate != (null))
+			if(m_DialogOKDelegate != null)
 			{
 				m_DialogOKDelegate(ref bCancel);
-				return ;
 			}
 		}
 		public void TypeChange(int hDlg)
 		{
-			if(m_TypeChangeDelegate != (null))
+			if(m_TypeChangeDelegate != null)
 			{
 				m_TypeChangeDelegate(hDlg);
-				return ;
 			}
 		}
 		public void DialogClose()
 		{
-			if(m_DialogCloseDelegate != (null))
+			if(m_DialogCloseDelegate != null)
 			{
 				m_DialogCloseDelegate();
-				return ;
 			}
 		}
 		internal __xnDialogs_SinkHelper()
@@ -170,23 +163,18 @@ namespace WelraVan
 		/// </summary>
 		private void Init()
 		{
-			System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp;
-			Guid iid;
-			tmp = (null);
 			// Identifies the outgoing event interface to look up on the container; it must match
 			// the interface the sinks implement, or FindConnectionPoint finds no connection point.
-			iid = new Guid(new byte[]{69,212,72,4,151,98,141,69,142,11,106,215,238,69,50,176});
-			m_ConnectionPointContainer.FindConnectionPoint(ref iid, out tmp);
-			m_ConnectionPoint = tmp;
+			Guid iid = typeof(__xnDialogs).GUID;
+			m_ConnectionPointContainer.FindConnectionPoint(ref iid, out m_ConnectionPoint);
 			m_aEventSinkHelpers = new ArrayList();
-			return ;
 		}
 		public void add_WMCommand(__xnDialogs_WMCommandEventHandler value)
 		{
 			// Every add and remove locks this provider, so the connection point, the sink list and
 			// each cookie change together across threads.
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -194,7 +182,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					// Each subscription gets its own sink and its own Advise, so a handler added
 					// twice is advised twice and needs two removals.
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
@@ -213,7 +200,7 @@ namespace WelraVan
 			lock(this){
 				// A null list means there are no subscriptions, either because none were added or
 				// because the last one was removed; removing then does nothing.
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -226,12 +213,12 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_WMCommandDelegate != (null))
+								if(__xnDialogs_Sink.m_WMCommandDelegate != null)
 								{
 									// Matching uses delegate equality, so any equal delegate
 									// removes the first matching sink only; a handler that was
 									// never added is ignored.
-									if((__xnDialogs_Sink.m_WMCommandDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_WMCommandDelegate.Equals(value))
 									{
 										// The sink is taken off the list before Unadvise, and the
 										// loop exits right after, so the shifted indices are never
@@ -248,8 +235,8 @@ namespace WelraVan
 										// released and both fields are cleared; the next add runs
 										// Init again.
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -265,7 +252,7 @@ namespace WelraVan
 		public void add_InitDialog(__xnDialogs_InitDialogEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -273,7 +260,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_InitDialogDelegate = value;
@@ -284,7 +270,7 @@ namespace WelraVan
 		public void remove_InitDialog(__xnDialogs_InitDialogEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -295,9 +281,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_InitDialogDelegate != (null))
+								if(__xnDialogs_Sink.m_InitDialogDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_InitDialogDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_InitDialogDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -306,8 +292,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -321,7 +307,7 @@ namespace WelraVan
 		public void add_FileChange(__xnDialogs_FileChangeEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -329,7 +315,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_FileChangeDelegate = value;
@@ -340,7 +325,7 @@ namespace WelraVan
 		public void remove_FileChange(__xnDialogs_FileChangeEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -351,9 +336,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_FileChangeDelegate != (null))
+								if(__xnDialogs_Sink.m_FileChangeDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_FileChangeDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_FileChangeDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -362,8 +347,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -377,7 +362,7 @@ namespace WelraVan
 		public void add_FolderChange(__xnDialogs_FolderChangeEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -385,7 +370,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_FolderChangeDelegate = value;
@@ -396,7 +380,7 @@ namespace WelraVan
 		public void remove_FolderChange(__xnDialogs_FolderChangeEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -407,9 +391,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_FolderChangeDelegate != (null))
+								if(__xnDialogs_Sink.m_FolderChangeDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_FolderChangeDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_FolderChangeDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -418,8 +402,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -433,7 +417,7 @@ namespace WelraVan
 		public void add_DialogOK(__xnDialogs_DialogOKEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -441,7 +425,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_DialogOKDelegate = value;
@@ -452,7 +435,7 @@ namespace WelraVan
 		public void remove_DialogOK(__xnDialogs_DialogOKEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -463,9 +446,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_DialogOKDelegate != (null))
+								if(__xnDialogs_Sink.m_DialogOKDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_DialogOKDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_DialogOKDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -474,8 +457,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -489,7 +472,7 @@ namespace WelraVan
 		public void add_TypeChange(__xnDialogs_TypeChangeEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -497,7 +480,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_TypeChangeDelegate = value;
@@ -508,7 +490,7 @@ namespace WelraVan
 		public void remove_TypeChange(__xnDialogs_TypeChangeEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -519,9 +501,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_TypeChangeDelegate != (null))
+								if(__xnDialogs_Sink.m_TypeChangeDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_TypeChangeDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_TypeChangeDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -530,8 +512,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
@@ -545,7 +527,7 @@ namespace WelraVan
 		public void add_DialogClose(__xnDialogs_DialogCloseEventHandler value)
 		{
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -553,7 +535,6 @@ namespace WelraVan
 					__xnDialogs_SinkHelper __xnDialogs_Sink;
 					int cookie;
 					__xnDialogs_Sink = new __xnDialogs_SinkHelper();
-					cookie = 0;
 					m_ConnectionPoint.Advise(__xnDialogs_Sink, out cookie);
 					__xnDialogs_Sink.m_dwCookie = cookie;
 					__xnDialogs_Sink.m_DialogCloseDelegate = value;
@@ -564,7 +545,7 @@ namespace WelraVan
 		public void remove_DialogClose(__xnDialogs_DialogCloseEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -575,9 +556,9 @@ namespace WelraVan
 							{
 								__xnDialogs_SinkHelper __xnDialogs_Sink;
 								__xnDialogs_Sink = ((__xnDialogs_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnDialogs_Sink.m_DialogCloseDelegate != (null))
+								if(__xnDialogs_Sink.m_DialogCloseDelegate != null)
 								{
-									if((__xnDialogs_Sink.m_DialogCloseDelegate.Equals(value) == true))
+									if(__xnDialogs_Sink.m_DialogCloseDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnDialogs_Sink.m_dwCookie);
@@ -586,8 +567,8 @@ namespace WelraVan
 											break;
 										}
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}

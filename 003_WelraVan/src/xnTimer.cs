@@ -13,10 +13,9 @@ namespace WelraVan
 		public int m_dwCookie;
 		public void OnTimer()
 		{
-			if(m_OnTimerDelegate != (null))
+			if(m_OnTimerDelegate != null)
 			{
 				m_OnTimerDelegate();
-				return ;
 			}
 		}
 		internal __xnTimer_SinkHelper()
@@ -31,23 +30,18 @@ namespace WelraVan
 		private System.Runtime.InteropServices.ComTypes.IConnectionPoint m_ConnectionPoint;
 		private void Init()
 		{
-			System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp;
-			Guid iid;
-			tmp = (null);
 			// Identifies the timer's outgoing event interface on the container; it must match
 			// __xnTimer, which the sinks implement.
-			iid = new Guid(new byte[]{33,134,150,160,215,84,76,65,180,7,77,32,216,24,170,76});
-			m_ConnectionPointContainer.FindConnectionPoint(ref iid, out tmp);
-			m_ConnectionPoint = tmp;
+			Guid iid = typeof(__xnTimer).GUID;
+			m_ConnectionPointContainer.FindConnectionPoint(ref iid, out m_ConnectionPoint);
 			m_aEventSinkHelpers = new ArrayList();
-			return ;
 		}
 		public void add_OnTimer(__xnTimer_OnTimerEventHandler value)
 		{
 			// Adds and removes lock the provider, so the connection point, the sink list and the
 			// cookies stay consistent.
 			lock(this){
-				if(m_ConnectionPoint == (null))
+				if(m_ConnectionPoint == null)
 				{
 					Init();
 				}
@@ -55,7 +49,6 @@ namespace WelraVan
 					__xnTimer_SinkHelper __xnTimer_Sink;
 					int cookie;
 					__xnTimer_Sink = new __xnTimer_SinkHelper();
-					cookie = 0;
 					// One Advise per added handler; the cookie is kept on the sink so that exactly
 					// this sink can be unadvised later.
 					m_ConnectionPoint.Advise(__xnTimer_Sink, out cookie);
@@ -68,7 +61,7 @@ namespace WelraVan
 		public void remove_OnTimer(__xnTimer_OnTimerEventHandler value)
 		{
 			lock(this){
-				if(m_aEventSinkHelpers != (null))
+				if(m_aEventSinkHelpers != null)
 				{
 					int cnt;
 					int index;
@@ -81,9 +74,9 @@ namespace WelraVan
 							{
 								__xnTimer_SinkHelper __xnTimer_Sink;
 								__xnTimer_Sink = ((__xnTimer_SinkHelper)(m_aEventSinkHelpers[index]));
-								if(__xnTimer_Sink.m_OnTimerDelegate != (null))
+								if(__xnTimer_Sink.m_OnTimerDelegate != null)
 								{
-									if((__xnTimer_Sink.m_OnTimerDelegate.Equals(value) == true))
+									if(__xnTimer_Sink.m_OnTimerDelegate.Equals(value))
 									{
 										m_aEventSinkHelpers.RemoveAt(index);
 										m_ConnectionPoint.Unadvise(__xnTimer_Sink.m_dwCookie);
@@ -94,8 +87,8 @@ namespace WelraVan
 										// The last subscription is gone, so the connection point
 										// is released and cleared; a later add looks it up again.
 										Marshal.ReleaseComObject(m_ConnectionPoint);
-										m_ConnectionPoint = (null);
-										m_aEventSinkHelpers = (null);
+										m_ConnectionPoint = null;
+										m_aEventSinkHelpers = null;
 										break;
 									}
 								}
